@@ -233,7 +233,7 @@ Public Class FrmImportOutlay
     ''' <summary>
     ''' Inserts one code only when no row with that year and code exists, so repeated codes are
     ''' skipped without error. Alias fields become NULL when not given, the stop flag is 0, and the
-    ''' creation date is January 1 of the year.
+    ''' creation date is January 1 of the year, shifted by 1911 (113 gives 2024/01/01).
     ''' </summary>
     Private Sub UpdateAddData(Optional ByVal parSqlCm As SqlCommand = Nothing, _
             Optional ByVal parAcmYear As Integer = 0, _
@@ -298,7 +298,7 @@ Public Class FrmImportOutlay
                     .Item("@paroulAliasName").Value = IIf(parAliasName <> Nothing, parAliasName, DBNull.Value)
                     .Item("@parOulLevel").Value = IIf(parOulLevel <> Nothing, parOulLevel, DBNull.Value)
                     .Item("@parOulLevelEnd").Value = IIf(parOulLevelEnd <> Nothing, parOulLevelEnd, DBNull.Value)
-                    .Item("@paroulCreateDate").Value = parAcmYear & "/01/01"
+                    .Item("@paroulCreateDate").Value = parAcmYear + 1911 & "/01/01"
                     .Item("@paroulStopFlag").Value = 0
                     .Item("@paroulStopDate").Value = DBNull.Value
 
