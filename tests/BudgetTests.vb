@@ -62,7 +62,7 @@ Public Class BudgetTests
 
         Assert.Contains("此年度預算，已存在。如要清除資料並重新匯入，請勾選覆寫現有資料。", Import(143, False))
         Dim lines = Budget(143)
-        Assert.Equal("old", Assert.Single(lines)(1))
+        Assert.Equal("old", CStr(Assert.Single(lines)(1)))
     End Sub
 
     <Fact>

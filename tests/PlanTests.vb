@@ -3,7 +3,8 @@ Imports Xunit
 ''' <summary>cpi_FrmImportPlan: own budget plans and collection sub-accounts of a year into codPlanCode.</summary>
 Public Class PlanTests
 
-    Private Shared Function ShowYear(ByVal year As Integer, ByVal kind As String) As WebUser
+    ''' <summary>Clears the year, then gives it own budget plans and collection sub-accounts.</summary>
+    Private Shared Sub MakeYear(ByVal year As Integer)
         Exec(Local, "DELETE FROM codPlanCode WHERE codCodeVer = $1", year)
         For Each table In {"MCTMBudget WHERE MH_FiscalYear", "MCTNSubproj WHERE MJ_FiscalYear", "mctdsubacnt WHERE mm_datayear", "mctmaccsetup WHERE m7_fiscalyear"}
             Exec(Central, "DELETE FROM " & table & " = $1", year)
@@ -14,6 +15,9 @@ Public Class PlanTests
         Exec(Central, "INSERT INTO mctmaccsetup VALUES ('A01', '221200', $1, '1', '1'), ('A02', '221200', $1, '1', '0'), ('A03', '221200', $1, NULL, NULL)", year)
         Exec(Central, "INSERT INTO mctdsubacnt VALUES ('A01', '221200', $1, '01', '', '', '', '保證金'), ('A01', '221200', $1, '01', '02', '', '', '押標金'), " &
             "('A02', '221200', $1, '02', '', '', '', '代收款'), ('A03', '221200', $1, '03', '', '', '', '其他'), ('A01', '221100', $1, '09', '', '', '', '他科目')", year)
+    End Sub
+
+    Private Shared Function Show(ByVal year As Integer, ByVal kind As String) As WebUser
         Dim user As New WebUser
         user.SignIn("cpi_FrmImportPlan.aspx", year)
         user.Press("BtnShow", New Dictionary(Of String, String) From {{"DDLType", kind}})
@@ -27,7 +31,8 @@ Public Class PlanTests
 
     <Fact>
     Public Sub ImportsOwnBudgetPlansAndSubProjects()
-        Dim user = ShowYear(161, "0")
+        MakeYear(161)
+        Dim user = Show(161, "0")
         Dim grid = user.GridRows()
         Assert.Equal({"31201", "3120101", "31301"}, grid.Select(Function(r) r(2)).ToArray())
         Assert.Equal({"　一般行政", "　　　基本行政", "　　業務推展"}, grid.Select(Function(r) r(3)).ToArray())
@@ -43,10 +48,14 @@ Public Class PlanTests
 
     <Fact>
     Public Sub ImportsCollectionSubAccountsWithAbatedKinds()
-        Dim user = ShowYear(162, "1")
+        MakeYear(162)
+        Dim user = Show(162, "1")
         Dim grid = user.GridRows()
+        ' The query orders by the first sub-account number only.
+        grid = grid.OrderBy(Function(r) r(2)).ToList()
         Assert.Equal({"401", "40102", "402", "403"}, grid.Select(Function(r) r(2)).ToArray())
         Assert.Equal({"2", "3", "2", "2"}, grid.Select(Function(r) r(4)).ToArray())
+        Assert.Equal({"2", "2", "1", "0"}, grid.Select(Function(r) r(10)).ToArray())
 
         user.Press("BtnImport", New Dictionary(Of String, String)(grid.Select(Function(r) user.Tick(grid, 2, r(2)))))
 
@@ -59,9 +68,9 @@ Public Class PlanTests
 
     <Fact>
     Public Sub ImportedPlanIsDisabled()
-        Exec(Local, "DELETE FROM codPlanCode WHERE codCodeVer = 163")
+        MakeYear(163)
         Exec(Local, "INSERT INTO codPlanCode (codCodeVer, plnPlanCode) VALUES (163, '31301')")
-        Dim grid = ShowYear(163, "0").GridRows()
+        Dim grid = Show(163, "0").GridRows()
         Assert.Contains("disabled", grid.Single(Function(r) r(2) = "31301")(0))
         Assert.DoesNotContain("disabled", grid.Single(Function(r) r(2) = "31201")(0))
     End Sub
