@@ -21,7 +21,8 @@ Public Class SignIn
     Public Sub ProcessRequest(ByVal context As HttpContext) Implements IHttpHandler.ProcessRequest
         If context.Request.HttpMethod = "POST" Then
             For Each key As String In SessionKeys
-                context.Session(key) = context.Request.Form(key)
+                ' A value left empty is not set, as if the sign-in had none for it.
+                context.Session(key) = If(context.Request.Form(key) = "", Nothing, context.Request.Form(key))
             Next
             context.Response.Redirect(If(context.Request.QueryString("ReturnUrl"), "FrmImportBudget.aspx"))
             Return
