@@ -7,7 +7,6 @@ Imports NpgsqlTypes
 ''' <summary>The statement of an sp_executesql call and its parameters as PostgreSQL values.</summary>
 Friend Class RpcRequest
     Private Shared ReadOnly Big5 As Encoding = Encoding.GetEncoding(950)
-    Private Shared ReadOnly Epoch As New DateTime(1900, 1, 1)
 
     Public ReadOnly Statement As String
     ''' <summary>Parameters by name with the "@", matched ignoring case as SQL Server does.</summary>
@@ -63,7 +62,7 @@ Friend Class RpcRequest
                 If size = 4 Then Return Typed(NpgsqlDbType.Integer, isNull, CInt(number))
                 Return Typed(NpgsqlDbType.Smallint, isNull, CShort(number))
             Case &H6F                                ' DATETIMN: days since 1900, 1/300 s since midnight
-                Return Typed(NpgsqlDbType.Timestamp, isNull, If(isNull, Epoch, Epoch.AddDays(BitConverter.ToInt32(bytes, 0)).
+                Return Typed(NpgsqlDbType.Timestamp, isNull, If(isNull, TokenWriter.Epoch, TokenWriter.Epoch.AddDays(BitConverter.ToInt32(bytes, 0)).
                              AddTicks(CLng(BitConverter.ToInt32(bytes, 4) * 100000.0 / 3))))
             Case &H68                                ' BITN
                 Return Typed(NpgsqlDbType.Boolean, isNull, Not isNull AndAlso bytes(0) <> 0)

@@ -38,7 +38,8 @@ Friend Class TokenWriter
     ''' <summary>LCID 0x0404 (code page 950): the client encodes VARCHAR parameters as Big5.</summary>
     Public Shared ReadOnly Collation As Byte() = {&H4, &H4, &HD0, 0, 0}
     Public Const DoneToken As Byte = &HFD, DoneProc As Byte = &HFE, DoneInProc As Byte = &HFF
-    Private Shared ReadOnly Epoch As New DateTime(1900, 1, 1)
+    ''' <summary>Day 0 of DATETIME values, both ways.</summary>
+    Friend Shared ReadOnly Epoch As New DateTime(1900, 1, 1)
 
     Public Sub New()
         MyBase.New(New MemoryStream(), Encoding.Unicode)
