@@ -1,5 +1,4 @@
--- The office's own database: the tables the pages read and write, and the serial numbers that
--- ToolsFun.MsDbFun.GetDbTableYearInc hands out.
+-- The office's own database: the tables the pages read and write.
 CREATE TABLE codPlanCode (
     codCodeVer smallint NOT NULL,
     plnPlanCode varchar(20) NOT NULL,
@@ -55,11 +54,4 @@ CREATE TABLE bgtBudget (
     CreateUser varchar(20),
     bgtGbaFlag varchar(1),
     PRIMARY KEY (bgtYear, bgtNo)
-);
-
-CREATE TABLE sysSerialNo (
-    snTable varchar(50) NOT NULL,
-    snYear smallint NOT NULL,
-    snLastNo integer NOT NULL,
-    PRIMARY KEY (snTable, snYear)
 );

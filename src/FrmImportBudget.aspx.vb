@@ -87,28 +87,28 @@ Partial Public Class FrmImportBudget
         sqlCmd.Connection = conn
         sqlCmd.Transaction = trans
 
-        Dim dtBudget As DataTable = GetBudgetDT(parYear)
-        Dim sSql As String
-        Dim nCount As Integer = 0
-
-        ' GetBudgetDT returns Nothing when no plan code data exists for the year; it has already
-        ' shown its own message.
-        If dtBudget Is Nothing Then
-            conn.Close()
-            conn.Dispose()
-            Exit Sub
-        End If
-
-        ' Stops with no change when imported rows already exist for the year and overwrite is not
-        ' ticked.
-        If GetImportedCount(sqlCmd, parYear) > 0 And CheckBox1.Checked = False Then
-            WebMsgFun.Show("此年度預算，已存在。如要清除資料並重新匯入，請勾選覆寫現有資料。")
-            conn.Close()
-            conn.Dispose()
-            Exit Sub
-        End If
-
         Try
+            Dim dtBudget As DataTable = GetBudgetDT(parYear)
+            Dim sSql As String
+            Dim nCount As Integer = 0
+
+            ' GetBudgetDT returns Nothing when no plan code data exists for the year; it has already
+            ' shown its own message.
+            If dtBudget Is Nothing Then
+                conn.Close()
+                conn.Dispose()
+                Exit Sub
+            End If
+
+            ' Stops with no change when imported rows already exist for the year and overwrite is not
+            ' ticked.
+            If GetImportedCount(sqlCmd, parYear) > 0 And CheckBox1.Checked = False Then
+                WebMsgFun.Show("此年度預算，已存在。如要清除資料並重新匯入，請勾選覆寫現有資料。")
+                conn.Close()
+                conn.Dispose()
+                Exit Sub
+            End If
+
             If CheckBox1.Checked Then
                 ' The delete runs inside the same transaction as the inserts, so if any insert
                 ' fails the rollback also restores the old imported rows.
@@ -133,9 +133,9 @@ Partial Public Class FrmImportBudget
                 sSql += " , CreateDTime, CreateUser"
                 sSql += " , bgtGbaFlag "
                 sSql += " ) Values ( "
-                ' GetSerialNo is called once per row, so each inserted row gets its own bgtNo. It
-                ' is keyed on the year in TBYear rather than parYear.
-                sSql += " " & parYear & ", " & GetSerialNo() & ", @bgtDepCode "
+                ' GetSerialNo is called once per row and reads in this transaction, so each inserted
+                ' row gets its own bgtNo. It is keyed on the year in TBYear rather than parYear.
+                sSql += " " & parYear & ", " & GetSerialNo(sqlCmd) & ", @bgtDepCode "
                 sSql += " , @bgtPlanCode ,  @bgtOutlayYear ,  @bgtOutlayCode, '3' "
                 sSql += ", @bgtTeaCode , @bgtMarkUnitNo , @bgtMarkUserNo "
                 sSql += ",  Null  "
@@ -222,15 +222,15 @@ Partial Public Class FrmImportBudget
         End With
     End Sub
 
-    Private Function GetSerialNo() As String
+    Private Function GetSerialNo(ByVal parSqlCm As SqlCommand) As String
         Dim strTable As String = "bgtBudget"
         Dim strKeyFieldYear As String = "bgtYear"
         Dim intKeyValueYear As Integer = CInt(Val(TBYear.Text))
         Dim strKeyFieldNo As String = "bgtNo"
         Dim nSerialLen As Integer = 1
-        Dim bolUseInTans As Boolean = False  '是否使用傳入的交易(Transcation)
+        Dim bolUseInTans As Boolean = True  '是否使用傳入的交易(Transcation)
 
-        Return ToolsFun.MsDbFun.GetDbTableYearInc(strTable, strKeyFieldYear, intKeyValueYear, strKeyFieldNo, nSerialLen, bolUseInTans)
+        Return ToolsFun.MsDbFun.GetDbTableYearInc(strTable, strKeyFieldYear, intKeyValueYear, strKeyFieldNo, nSerialLen, bolUseInTans, parSqlCm.Connection, parSqlCm.Transaction)
     End Function
 
     Private Function GetGBABudgetSql(ByVal parYear As Integer) As String

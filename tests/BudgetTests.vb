@@ -8,7 +8,6 @@ Public Class BudgetTests
     Private Shared Sub MakeYear(ByVal year As Integer, ByVal withPlans As Boolean)
         Exec(Local, "DELETE FROM bgtBudget WHERE bgtYear = $1", year)
         Exec(Local, "DELETE FROM codPlanCode WHERE codCodeVer = $1", year)
-        Exec(Local, "DELETE FROM sysSerialNo WHERE snYear = $1", year)
         Exec(Central, "DELETE FROM BCTDBudgetDetail WHERE BA_FiscalYear = $1", year)
         If withPlans Then
             Exec(Local, "INSERT INTO codPlanCode (codCodeVer, plnPlanCode, plnLevel, plnAliasNo, plnAliasNo1) VALUES " &

@@ -46,39 +46,25 @@ Namespace Global.ToolsFun
         End Function
 
         ''' <summary>
-        ''' Hands out the next number of parKeyFieldNo among the rows of parKeyValueYear, zero-padded
-        ''' to parSerialLen. It runs in a transaction of its own, on its own connection (the caller's
-        ''' transaction is not handed in), and keeps the last number it gave in sysSerialNo, so numbers
-        ''' differ even while rows inserted with earlier numbers are not yet committed. They count on
-        ''' from the table's own highest number.
+        ''' Returns the next number of parKeyFieldNo among the rows of parKeyValueYear, one above the
+        ''' highest, zero-padded to parSerialLen. With parUseInTrans it reads on the caller's connection
+        ''' and transaction, so the caller's uncommitted inserts and deletes count; else on a
+        ''' connection of its own.
         ''' </summary>
         Public Shared Function GetDbTableYearInc(ByVal parTable As String, ByVal parKeyFieldYear As String, ByVal parKeyValueYear As Integer, _
-                ByVal parKeyFieldNo As String, ByVal parSerialLen As Integer, ByVal parUseInTrans As Boolean) As String
-            Using conn As SqlConnection = NewConn()
-                conn.Open()
-                ' Read uncommitted, so SQL Server neither waits for the caller's uncommitted rows nor
-                ' misses them.
-                Dim trans As SqlTransaction = conn.BeginTransaction(IsolationLevel.ReadUncommitted)
-                Dim sqlCmd As SqlCommand = conn.CreateCommand()
-                sqlCmd.Transaction = trans
-                sqlCmd.Parameters.AddWithValue("@parTable", parTable)
+                ByVal parKeyFieldNo As String, ByVal parSerialLen As Integer, ByVal parUseInTrans As Boolean, _
+                Optional ByVal parConn As SqlConnection = Nothing, Optional ByVal parTrans As SqlTransaction = Nothing) As String
+            Dim conn As SqlConnection = If(parUseInTrans, parConn, NewConn())
+            Dim sqlCmd As SqlCommand = conn.CreateCommand()
+            If parUseInTrans Then sqlCmd.Transaction = parTrans Else conn.Open()
+            Try
+                sqlCmd.CommandText = " Select IsNull(Max(" & parKeyFieldNo & "), 0) + 1 From " & parTable & " Where " & parKeyFieldYear & "=@parYear "
                 sqlCmd.Parameters.AddWithValue("@parYear", parKeyValueYear)
-
-                sqlCmd.CommandText = " Select snLastNo From sysSerialNo Where snTable=@parTable And snYear=@parYear "
-                Dim lastNo As Object = GetDbVal(sqlCmd)
-                sqlCmd.CommandText = " Select IsNull(Max(" & parKeyFieldNo & "), 0) From " & parTable & " Where " & parKeyFieldYear & "=@parYear "
-                Dim nextNo As Integer = Math.Max(CInt(GetDbVal(sqlCmd)), If(lastNo Is Nothing, 0, CInt(lastNo))) + 1
-
-                sqlCmd.Parameters.AddWithValue("@parLastNo", nextNo)
-                If lastNo Is Nothing Then
-                    sqlCmd.CommandText = " Insert Into sysSerialNo (snTable, snYear, snLastNo) Values (@parTable, @parYear, @parLastNo) "
-                Else
-                    sqlCmd.CommandText = " Update sysSerialNo Set snLastNo=@parLastNo Where snTable=@parTable And snYear=@parYear "
-                End If
-                sqlCmd.ExecuteNonQuery()
-                trans.Commit()
-                Return CStr(nextNo).PadLeft(parSerialLen, "0"c)
-            End Using
+                Return CStr(GetDbVal(sqlCmd)).PadLeft(parSerialLen, "0"c)
+            Finally
+                sqlCmd.Dispose()
+                If Not parUseInTrans Then conn.Dispose()
+            End Try
         End Function
     End Class
 
