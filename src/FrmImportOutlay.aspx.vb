@@ -217,8 +217,9 @@ Public Class FrmImportOutlay
                 LoadBGADataSet()
             Catch ex As Exception
                 ToolsFun.WebMsgFun.Show(ex.Message)
-                ' Rollback undoes every row written in this click, not just the one that failed.
-                UpdateTrans.Rollback()
+                ' Rollback undoes every row written in this click, not just the one that failed. A
+                ' transaction already committed has no connection, so a failed reload undoes nothing.
+                If UpdateTrans.Connection IsNot Nothing Then UpdateTrans.Rollback()
             Finally
                 ' These cleanup steps run after both commit and rollback, so the connection is
                 ' always closed.

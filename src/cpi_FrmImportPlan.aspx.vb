@@ -252,8 +252,9 @@ Partial Class FrmImportPlan
                 LoadDataSet(CInt(DDLType.SelectedValue))
             Catch ex As Exception
                 Show(ex.Message)
-                ' Rollback runs after the message, and only for failures that reach this point.
-                trans.Rollback()
+                ' Rollback runs after the message, and only for failures before the commit; a
+                ' committed transaction has no connection left.
+                If trans.Connection IsNot Nothing Then trans.Rollback()
             Finally
                 ' Runs on success and on failure, and closes the connection opened above.
                 sqlcmd.Parameters.Clear()

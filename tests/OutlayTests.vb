@@ -49,4 +49,13 @@ Public Class OutlayTests
         user.Press("BtnImport", New Dictionary(Of String, String)({user.Tick(grid, 2, "2003")}))
         Assert.Single(Rows(Local, "SELECT 1 FROM codOutlayCode WHERE codCodeVer = 152"))
     End Sub
+
+    <Fact>
+    Public Sub ImportStandsWhenTheReloadFails()
+        Dim user = ShowYear(153)
+        user.Press("BtnImport", New Dictionary(Of String, String)({user.Tick(user.GridRows(), 2, "2003"), New KeyValuePair(Of String, String)("TBYear", "abc")}))
+
+        Assert.Contains("成功匯入 1 筆資料。", user.Html)
+        Assert.Single(Rows(Local, "SELECT 1 FROM codOutlayCode WHERE codCodeVer = 153"))
+    End Sub
 End Class
