@@ -143,7 +143,7 @@ Partial Class FrmImportPlan
     Private Function GetOwnBudgetSql(ByVal parYear As Integer) As String
         Dim strSql As String
 
-        ' Indents the name with one, two or three full-width spaces for levels 2, 3 and 4.
+        ' Indents the name with one, two, three or four full-width spaces for levels 2 to 5.
         ' PlanCode is '3' + BudgetNo4 + BudgetNo5, where a BudgetNo5 of '00' becomes '01',
         ' followed by the trimmed alias numbers. For example, BudgetNo4 '12', BudgetNo5 '00' and
         ' empty aliases give '31201'. UNION also drops duplicate rows between the two parts.
@@ -151,6 +151,7 @@ Partial Class FrmImportPlan
                        "(CASE WHEN PlanLevel = 2 THEN '　' " & _
                        "WHEN PlanLevel = 3 THEN  '　　' " & _
                        " WHEN PlanLevel = 4 THEN '　　　' " & _
+                       " WHEN PlanLevel = 5 THEN '　　　　' " & _
                        "END) + PlanName AS PlanName  ," & _
                        " PlanYear,PlanLevel, PlanLevelEnd, PlanAliasNo , PlanAliasNo1,PlanAliasNo2, PlanAliasNo3   , " & _
                        "'3' +  RTrim(LTrim(MH_BudgetNo4)) + (CASE WHEN  RTrim(LTrim(MH_BudgetNo5)) = '00' THEN  '01' WHEN " & _

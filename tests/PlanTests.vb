@@ -11,7 +11,7 @@ Public Class PlanTests
         Next
         Exec(Central, "INSERT INTO MCTMBudget VALUES ($1, '57011200000000', '一般行政', 3, 'E', 57, '01', '12', '00'), " &
             "($1, '57011301000000', '業務推展', 3, 'E', 57, '01', '13', '01'), ($1, '57010000000000', '總計', 3, 'E', 57, '01', '00', '00')", year)
-        Exec(Central, "INSERT INTO MCTNSubproj VALUES ($1, 3, '57011200000000', '01', '', '基本行政')", year)
+        Exec(Central, "INSERT INTO MCTNSubproj VALUES ($1, 3, '57011200000000', '01', '', '基本行政'), ($1, 3, '57011200000000', '01', '01', '細項')", year)
         Exec(Central, "INSERT INTO mctmaccsetup VALUES ('A01', '221200', $1, '1', '1'), ('A02', '221200', $1, '1', '0'), ('A03', '221200', $1, NULL, NULL)", year)
         Exec(Central, "INSERT INTO mctdsubacnt VALUES ('A01', '221200', $1, '01', '', '', '', '保證金'), ('A01', '221200', $1, '01', '02', '', '', '押標金'), " &
             "('A02', '221200', $1, '02', '', '', '', '代收款'), ('A03', '221200', $1, '03', '', '', '', '其他'), ('A01', '221100', $1, '09', '', '', '', '他科目')", year)
@@ -34,9 +34,9 @@ Public Class PlanTests
         MakeYear(161)
         Dim user = Show(161, "0")
         Dim grid = user.GridRows()
-        Assert.Equal({"31201", "3120101", "31301"}, grid.Select(Function(r) r(2)).ToArray())
-        Assert.Equal({"　一般行政", "　　　基本行政", "　　業務推展"}, grid.Select(Function(r) r(3)).ToArray())
-        Assert.Equal({"2", "4", "3"}, grid.Select(Function(r) r(4)).ToArray())
+        Assert.Equal({"31201", "3120101", "312010101", "31301"}, grid.Select(Function(r) r(2)).ToArray())
+        Assert.Equal({"　一般行政", "　　　基本行政", "　　　　細項", "　　業務推展"}, grid.Select(Function(r) r(3)).ToArray())
+        Assert.Equal({"2", "4", "5", "3"}, grid.Select(Function(r) r(4)).ToArray())
 
         user.Press("BtnImport", New Dictionary(Of String, String)({user.Tick(grid, 2, "31201"), user.Tick(grid, 2, "3120101")}))
 
