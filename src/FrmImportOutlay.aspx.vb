@@ -156,7 +156,7 @@ Public Class FrmImportOutlay
 
     End Function
 
-    Private Sub LoadBGADataSet()
+    Private Sub LoadGBADataSet()
 
 
         ' The text box is converted to Integer here, so non-numeric text raises an exception.
@@ -166,7 +166,7 @@ Public Class FrmImportOutlay
     End Sub
 
     Private Sub BtnShow_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BtnShow.Click
-        LoadBGADataSet()
+        LoadGBADataSet()
     End Sub
 
 
@@ -214,7 +214,7 @@ Public Class FrmImportOutlay
                 ToolsFun.WebMsgFun.Show("成功匯入 " & intRowUpdCnt & " 筆資料。")
                 ' Reloading recounts records, so newly imported codes come back with their boxes
                 ' disabled.
-                LoadBGADataSet()
+                LoadGBADataSet()
             Catch ex As Exception
                 ToolsFun.WebMsgFun.Show(ex.Message)
                 ' Rollback undoes every row written in this click, not just the one that failed. A
