@@ -9,7 +9,7 @@ Public Class FrmImportOutlay
 
 #Region " Web Form 設計工具產生的程式碼 "
 
-    '該呼叫為 Web Form 設計工具所餖的。
+    '該呼叫為 Web Form 設計工具所需的。
     'Do not modify it using the code editor.
     <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
 
@@ -35,7 +35,7 @@ Public Class FrmImportOutlay
     Dim strLoginUserNo As String
 
     Private Sub Page_Init(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Init
-        '備忘: 呼叫 InitializeComponent 為 Web Form 設計工具所餖的。
+        '備忘: 呼叫 InitializeComponent 為 Web Form 設計工具所需的。
         InitializeComponent()
     End Sub
 
