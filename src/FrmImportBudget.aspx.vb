@@ -286,9 +286,8 @@ Partial Public Class FrmImportBudget
     Private Function GetBudgetDT(ByVal parYear As Integer) As DataTable
         Dim conn As SqlConnection = ToolsFun.MsDbFun.NewConn()
         Dim dt1, dt2 As DataTable
-        Dim sqlCmd As New SqlCommand, sSql As String
+        Dim sqlCmd As New SqlCommand
 
-        sSql = " Select * From codPlanCode Where codCodeVer=@parYear "
         Try
             With sqlCmd
                 conn.Open()

@@ -141,7 +141,7 @@ Public Class FrmImportOutlay
 
         Dim act As DataTable
 
-        act = DB.BasicData.DAT.BasicDataDT.GetOutlayDT(strSql, parYear, Nothing, Nothing, CStr(1), Nothing, Nothing, "1,2", "codOutlayCode")
+        act = DB.BasicData.DAT.BasicDataDT.GetOutlayDT(strSql, parYear, Nothing, Nothing, "1", Nothing, Nothing, "1,2", "codOutlayCode")
 
         ' One lookup table is loaded and then filtered per row, so the database is queried once
         ' rather than once per code.
@@ -175,7 +175,6 @@ Public Class FrmImportOutlay
         Dim MyCommand As SqlCommand
         Dim UpdateTrans As SqlTransaction
         Dim intI As Integer
-        Dim intJ As Integer
         Dim intRowUpdCnt As Integer = 0
 
         MyConnection = ToolsFun.MsDbFun.NewConn(Nothing, Nothing)
@@ -269,14 +268,12 @@ Public Class FrmImportOutlay
             Dim DT1 As DataTable = ToolsFun.MsDbFun.GetDbTable(parSqlCm, Nothing, Nothing, -1)
             If DT1.Rows.Count = 0 Then
 
-                Dim strDeo As String
-                strDeo = " Insert Into codOutlayCode (" _
+                .CommandText = " Insert Into codOutlayCode (" _
                     & "    codCodeVer, oulOutlayCode, oulOutlayName , oulLevel, oulLevelEnd  , oulAliasNo, oulAliasName  , oulCreateDate, oulStopFlag, oulStopDate" _
                     & "  ) " _
                     & "Values (  " _
                     & " @parcodCodeVer, @paroulOutlayCode, @paroulOutlayName  , @paroulLevel, @paroulLevelEnd  , @paroulAliasNo, @paroulAliasName  , @paroulCreateDate, @paroulStopFlag, @paroulStopDate" _
                      & " )"
-                .CommandText = strDeo
                 With .Parameters
                     If parSqlCm.Parameters.Count > 0 Then
                         parSqlCm.Parameters.Clear()

@@ -332,7 +332,7 @@ Partial Class FrmImportPlan
                     .Add(New SqlParameter("@parplnStopFlag", "0"))
                     ' The create date is the first day of the given year as text, built as
                     ' year/01/01.
-                    .Add(New SqlParameter("@parplnCreateDate", parYear & "/" & "01" & "/" & "01"))
+                    .Add(New SqlParameter("@parplnCreateDate", parYear & "/01/01"))
                     .Add(New SqlParameter("@parplnStopDate", DBNull.Value))
                     ' An empty or Nothing kind is stored as NULL, which is always the case for
                     ' own-budget rows.
@@ -375,7 +375,7 @@ Partial Class FrmImportPlan
             .CommandText = strSql
 
             With .Parameters
-                .Add(New SqlParameter("@parPlanYear", Val(parYear)))
+                .Add(New SqlParameter("@parPlanYear", parYear))
                 .Add(New SqlParameter("@parPlanCode", Trim(parPlanCode)))
             End With
 
